@@ -80,6 +80,12 @@ Module modFtXml
     ''' </summary>
     Friend Function SistemaXML(strFilePartenza As String, strTipoFileAs As String, ParamArray strDatiExt() As String) As Boolean
         Dim bOk As Boolean = False
+        ' Every printout starts from empty parse results: a conversion refused after the parse
+        ' (customer not found) never reaches ScriviXML, which clears them.
+        Testa = Nothing
+        Fine = Nothing
+        strDatiDett = Nothing
+        varDatiIVA = Nothing
         Select Case strTipoFileAs
             Case "FCFC"
                 Exit Function
