@@ -26,6 +26,9 @@ Public Class TestFattura
         Assert.Equal({"VITI INOX 4X20", "DADI M4", "RONDELLE 4MM", "Spese di Trasporto"}, Valori(xml, "Descrizione"))
         Assert.Equal({"10.00"}, Valori(xml, "Percentuale"))
         Assert.Equal({"123", "CONTR-9"}, Valori(xml, "IdDocumento"))
+        Assert.Equal({"101", "102"}, Valori(xml, "NumeroDDT"))
+        Assert.Equal({"2026-01-12", "2026-01-14"}, Valori(xml, "DataDDT"))
+        Assert.Equal({"1", "2", "3"}, Valori(xml, "RiferimentoNumeroLinea"))
         Assert.Equal({"COMM-1"}, Valori(xml, "CodiceCommessaConvenzione"))
         Assert.Equal({"22.00", "10.00", "22.00", "22.00", "22.00", "10.00"}, Valori(xml, "AliquotaIVA"))
         Assert.Equal({"10.00"}, Valori(xml, "SpeseAccessorie"))
@@ -71,7 +74,7 @@ Public Class TestFattura
     <Fact>
     Public Sub OgniRifiutoDaUnRisultatoVuotoEIlSuoMotivo()
         Rifiuta(db.Importa(), Path.Combine(db.Cartella, "FD_manca.txt"), "Errore nella elaborazione del file")
-        db.Esegui("update Generali set Abilitata=0 where CodiceDitta='0002'")
+        db.Esegui("insert into Generali (CodiceDitta, Abilitata) values ('0002', 0)")
         Rifiuta(db.Importa("0002"), fd, "Ditta codice: 0002 non abilitata")
         Rifiuta(db.Importa(), db.Stampa("FD_42.txt", "FD_cliente.txt", New Dictionary(Of Integer, String) From {
                 {4, Riga(72, "Codice cliente C99999")}}), "Codice cliente: C99999 non presente")
@@ -93,6 +96,7 @@ Public Class TestFattura
 
     <Fact>
     Public Sub AlPrimoUsoGeneraliPrendeAbilitataEDitta0001EAbilitata()
+        db.Esegui("insert into Generali (CodiceDitta) values ('0002')")
         Assert.False(New cOdbcDB With {.Connessione_DB = db.Connessione, .stringaSQL = "select * from Generali"}.PresenzaCampi("Abilitata"))
         Crea(fd)
         Assert.Equal({"1", ""}, db.Righe("select Abilitata from Generali order by CodiceDitta").Cast(Of String()).Select(Function(r) r(0)))
@@ -101,12 +105,8 @@ Public Class TestFattura
     ' Regole
 
     <Fact>
-    Public Sub IDdtRaggruppanoLeRigheFinoAlDdtSeguenteEUnDdtSoloValePerTutte()
-        Dim xml As String = Crea(fd)
-        Assert.Equal({"101", "102"}, Valori(xml, "NumeroDDT"))
-        Assert.Equal({"2026-01-12", "2026-01-14"}, Valori(xml, "DataDDT"))
-        Assert.Equal({"1", "2", "3"}, Valori(xml, "RiferimentoNumeroLinea"))
-        xml = Crea(db.Stampa("FD_42.txt", "FD_unddt.txt", New Dictionary(Of Integer, String) From {{23, ""}}))
+    Public Sub UnDdtSoloValePerTutteLeRigheSenzaRiferimentoNumeroLinea()
+        Dim xml As String = Crea(db.Stampa("FD_42.txt", "FD_unddt.txt", New Dictionary(Of Integer, String) From {{23, ""}}))
         Assert.Equal({"101"}, Valori(xml, "NumeroDDT"))
         Assert.Empty(Valori(xml, "RiferimentoNumeroLinea"))
     End Sub

@@ -8,6 +8,7 @@ Public Class TestMaschere
     <InlineData("ApriFormCodPag", "CodiciPagamento", "ModalitaPagamento")>
     Public Sub LaMascheraSalvaLeRigheCambiateNuoveEdEliminate(metodo As String, tabella As String, colonna As String)
         Dim db As New DbProva()
+        db.Esegui("insert into Generali (CodiceDitta) values ('0002')")
         Dim prima As ArrayList = db.Righe("select * from " & tabella)
         Dim titolo As String = Nothing
         Dim gestore As EventHandler =

@@ -2,8 +2,7 @@
 INSERT INTO Generali (CodiceDitta, banca, IBAN, IdPaese, IdCodice, CodiceFiscale, Denominazione, RegimeFiscale,
     Indirizzo, NumeroCivico, CAP, Comune, Provincia, Nazione, ProgressivoInvio, PercorsoXml)
 VALUES ('0001', 'BANCA ESEMPIO', 'IT60X0542811101000000123456', 'IT', '12345678901', '12345678901',
-    'FERRAMENTA ESEMPIO SRL', 'RF01', 'VIA MILANO', '5', '20121', 'MILANO', 'MI', 'IT', 0, '/tmp'),
-    ('0002', '', '', 'IT', '10987654321', '', 'SECONDA DITTA SRL', 'RF01', 'VIA ROMA', '', '00100', 'ROMA', 'RM', 'IT', 0, '/tmp');
+    'FERRAMENTA ESEMPIO SRL', 'RF01', 'VIA MILANO', '5', '20121', 'MILANO', 'MI', 'IT', 0, '/tmp');
 INSERT INTO DestinatarioFT (CodClienteInterno, IdPaese, IdCodice, CodiceFiscale, Denominazione, Indirizzo, CAP,
     Comune, Provincia, Nazione, CodiceDestinatario, Contratto, DataContratto, CodiceCommessaConvenzione)
 VALUES ('C00001', 'IT', '01234567890', '80012345678', 'COMUNE DI ESEMPIO', 'PIAZZA GARIBALDI 1', '20100',
