@@ -1,6 +1,6 @@
 Public Class TestMaschere
-    ' Ogni maschera si apre sulla sua tabella; una riga cambiata, una nuova e una eliminata
-    ' vengono salvate con il pulsante Salva.
+    ' Ogni maschera si apre sulla sua tabella; una riga cambiata, una aggiunta con Nuova e una
+    ' eliminata vengono salvate con il pulsante Salva.
     <Theory>
     <InlineData("ApriFormDatiGenerali", "Generali", "banca")>
     <InlineData("ApriFormCliente", "DestinatarioFT", "Denominazione")>
@@ -18,12 +18,12 @@ Public Class TestMaschere
                 titolo = frm.Text
                 Dim griglia As DataGridView = frm.Controls.OfType(Of DataGridView)().First()
                 Dim dt As DataTable = griglia.DataSource
+                Dim pulsanti = frm.Controls.OfType(Of Button)()
                 griglia.Rows(0).Cells(colonna).Value = "MODIFICATO"
                 dt.Rows(dt.Rows.Count - 1).Delete()
-                Dim nuova As DataRow = dt.NewRow()
-                nuova(0) = "99"
-                dt.Rows.Add(nuova)
-                frm.Controls.OfType(Of Button)().First().PerformClick()
+                pulsanti.First(Function(b) b.Text = "Nuova").PerformClick()
+                griglia.Rows(griglia.Rows.Count - 1).Cells(0).Value = "99"
+                pulsanti.First(Function(b) b.Text = "Salva").PerformClick()
                 frm.Close()
             End Sub
         AddHandler Application.Idle, gestore
