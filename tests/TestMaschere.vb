@@ -27,7 +27,7 @@ Public Class TestMaschere
                 frm.Close()
             End Sub
         AddHandler Application.Idle, gestore
-        CallByName(New cImportaFT With {.ConnessioneDB = db.Connessione}, metodo, CallType.Method)
+        CallByName(db.Importa(), metodo, CallType.Method)
         RemoveHandler Application.Idle, gestore
 
         Assert.Equal(tabella, titolo)
