@@ -25,12 +25,14 @@ Public Class cControlloXML
         Try
             ' Reading to the end is what drives validation. With a handler attached, schema
             ' problems go to the handler and reading continues, so every one is reported;
-            ' malformed XML still throws and stops at the first fault.
+            ' malformed XML still throws and stops at the first fault: it is logged, then shown to
+            ' external callers and thrown to the others.
             While (oXML.Read)
             End While
         Catch ex As XmlException
             Dim fLog As New cLog(ex.Message)
             fLog = Nothing
+            If blnRichiamoExt Then System.Windows.Forms.MessageBox.Show("ERROR: " & ex.Message) Else Throw
         Finally
             ' Runs even after an XmlException, so the file is always released.
             oXML.Close()

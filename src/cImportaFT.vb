@@ -324,7 +324,9 @@ Public Class cImportaFT
                 Case Is > 1
                     'più di un DDT
                     Dim DatDdt As New List(Of cFtaElettronica.DatiDDT)()
-                    Dim DatcrcDdt As List(Of String) = Nothing
+                    ' Rows before the first DDT fill a list that the first DDT replaces, so
+                    ' they belong to no DDT.
+                    Dim DatcrcDdt As New List(Of String)()
                     Dim dettDatiDDT As cFtaElettronica.DatiDDT = Nothing
                     For intContaRighe As Integer = 0 To strDatiDett.Length - 1
                         If Not String.IsNullOrEmpty(strDatiDett(intContaRighe).strDdtNr) Then
@@ -605,13 +607,13 @@ Public Class cImportaFT
 
             'Write the XML document to a file.
             Dim strPathXml As String = PercFileXml & "\" & NomeXml
-            Dim tmpStream As FileStream = File.Create(strPathXml)
-            ' The parameterless UTF8Encoding writes no byte order mark.
-            serializer.Serialize(New StreamWriter(tmpStream, New UTF8Encoding()), fatt, namespaces)
+            Using tmpStream As FileStream = File.Create(strPathXml)
+                ' The parameterless UTF8Encoding writes no byte order mark.
+                serializer.Serialize(New StreamWriter(tmpStream, New UTF8Encoding()), fatt, namespaces)
 
 
-            ' The file is closed before ControllaXML reads it back.
-            tmpStream.Close()
+                ' The file is closed before ControllaXML reads it back, and also when Serialize throws.
+            End Using
             strRetXML = strPathXml
 
             'VERIFICA DELLA CORRETTEZZA DEL FILE XML
@@ -1036,9 +1038,7 @@ Public Class cImportaFT
                 Dim numCp1 As New cFtaElettronica.DettaglioPagamento()
                 With numCp1
                     .ModalitaPagamento = strPagamento(2)
-                    ' This branch checks only for Nothing, so a non-date string here makes CDate
-                    ' throw, unlike the IsDate checks below.
-                    If Not Fine.strDataSc1 Is Nothing Then
+                    If IsDate(Fine.strDataSc1) Then
                         .DataScadenzaPagamento = CDate(Fine.strDataSc1).ToString("yyyy-MM-dd")
                     End If
 

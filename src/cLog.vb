@@ -33,7 +33,8 @@ Public Class cLog
         Dim data1 As Date = DateAdd(DateInterval.Day, -7, now1)
         Dim Drive As String
         Drive = System.IO.Path.GetPathRoot(System.Windows.Forms.Application.StartupPath)
-        Dim StartupPath As String = Drive & Application.ProductName
+        ' The logs are written beside the executable, so they are deleted from there.
+        Dim StartupPath As String = Application.StartupPath
         Dim sPath = StartupPath
         If Not Directory.Exists(sPath & "\" & "fileLog") Then
             Exit Sub

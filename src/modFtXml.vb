@@ -204,7 +204,7 @@ Module modFtXml
                     If blVarioExtIns = False Then
                         Testa.strRagSocDest = Trim(Mid(strRigaLeggi, 1, 32))
                         Testa.Note1 = Trim(Mid(strRigaLeggi, 54, 40))
-                        RilevaCigCup(Testa.Note1)
+                        RilevaCigCup(Testa.Note1, strDatiExt)
                     End If
                 Case 14
                     If blVarioExtIns = False Then
@@ -212,7 +212,7 @@ Module modFtXml
                         ' and ends the parse through errHand.
                         Testa.strIndirizzoDest = strRigaLeggi.Substring(0, 53).Trim
                         Testa.Note2 = Trim(Mid(strRigaLeggi, 54, 40))
-                        RilevaCigCup(Testa.Note2)
+                        RilevaCigCup(Testa.Note2, strDatiExt)
                         Testa.strNumDoc = Trim(Mid(strRigaLeggi, 96, 12))
                         Testa.strDataDoc = Trim(Mid(strRigaLeggi, 115))
                     End If
@@ -222,12 +222,12 @@ Module modFtXml
                         Testa.strCittaDest = Trim(Mid(strRigaLeggi, 8, 25))
                         Testa.strProvDest = Trim(Mid(strRigaLeggi, 34, 2))
                         Testa.Note3 = Trim(Mid(strRigaLeggi, 54, 40))
-                        RilevaCigCup(Testa.Note3)
+                        RilevaCigCup(Testa.Note3, strDatiExt)
                     End If
                 Case 16
                     If blVarioExtIns = False Then
                         Testa.Note4 = Trim(Mid(strRigaLeggi, 54, 40))
-                        RilevaCigCup(Testa.Note4)
+                        RilevaCigCup(Testa.Note4, strDatiExt)
                     End If
                 Case 17
                     If blVarioExtIns = False Then
@@ -240,7 +240,7 @@ Module modFtXml
                         Testa.strScontoFT2 = Trim(Mid(strRigaLeggi, 23, 7))
                         Testa.strCodAgente = Trim(Mid(strRigaLeggi, 48, 2))
                         Testa.Note6 = Trim(Mid(strRigaLeggi, 54, 40))
-                        RilevaCigCup(Testa.Note6)
+                        RilevaCigCup(Testa.Note6, strDatiExt)
                         ' The first value wins. Notes on rows 14 to 19 have already passed through
                         ' RilevaCigCup, so a "FATTACC." note has set "FtAcconto" and the printed
                         ' type is not read.
@@ -264,6 +264,7 @@ Module modFtXml
                         ' The DDT reference is moved into Dett on the first non-empty, non-DDT
                         ' line after it and is then cleared. This happens before the skip checks
                         ' below, so it goes with that line even if the line is skipped.
+                        Dett = New Dettaglio()
                         If Len(strDDT) > 0 Then
                             Dett.strDdtNr = strDDT
                             Dett.strDdtData = strDataDDT
@@ -343,8 +344,8 @@ Module modFtXml
 
                         ' intQta starts at 0, so the first ReDim Preserve cuts any array left from
                         ' an earlier document down to one element. Each later item adds one slot.
-                        ' Dett is a Structure, so this stores a copy, but Dett itself is reused.
-                        ' Any field not set on this pass keeps the value from the previous line.
+                        ' Dett is a Structure, so this stores a copy. Dett starts empty on each
+                        ' line, so no field is carried over from the previous line.
                         ReDim Preserve strDatiDett(intQta)
                         strDatiDett(intQta) = Dett
                         intQta += 1
@@ -519,7 +520,7 @@ Module modFtXml
 
         FatturaAccTxt = True
 Exit_Function:
-        swRileggi.Close()
+        If Not swRileggi Is Nothing Then swRileggi.Close()
         swRileggi = Nothing
         Exit Function
 errHand:
@@ -608,24 +609,24 @@ errHand:
                 Case 13  '14 riga
                     If blVarioExtIns = False Then
                         Testa.Note1 = Trim(Mid(strRigaLeggi, 52, 40))
-                        RilevaCigCup(Testa.Note1)
+                        RilevaCigCup(Testa.Note1, strDatiExt)
                     End If
                 Case 14
                     If blVarioExtIns = False Then
                         Testa.Note2 = Trim(Mid(strRigaLeggi, 52, 40))
-                        RilevaCigCup(Testa.Note2)
+                        RilevaCigCup(Testa.Note2, strDatiExt)
                     End If
                 Case 15
                     If blVarioExtIns = False Then
                         Testa.Note3 = Trim(Mid(strRigaLeggi, 52, 40))
                         Testa.strNumDoc = Trim(Mid(strRigaLeggi, 100, 7))
                         Testa.strDataDoc = Trim(Mid(strRigaLeggi, 117, 10))
-                        RilevaCigCup(Testa.Note3)
+                        RilevaCigCup(Testa.Note3, strDatiExt)
                     End If
                 Case 16
                     If blVarioExtIns = False Then
                         Testa.Note4 = Trim(Mid(strRigaLeggi, 52, 40))
-                        RilevaCigCup(Testa.Note4)
+                        RilevaCigCup(Testa.Note4, strDatiExt)
                     End If
                 Case 18
                     If blVarioExtIns = False Then
@@ -647,6 +648,7 @@ errHand:
                         strDataDDT = Trim(Mid(strRigaLeggi, 22))
                         strDataDDT = Replace(strDataDDT, ".", "/")
                     Else
+                        Dett = New Dettaglio()
                         If Len(strDDT) > 0 Then
                             Dett.strDdtNr = strDDT
                             Dett.strDdtData = strDataDDT
@@ -701,11 +703,16 @@ errHand:
 
                             Dett.sngImporto = Trim(Mid(strRigaLeggi, 112, 12))
                             Dett.strAliqIva = Trim(Mid(strRigaLeggi, 126, 3))
+                        Else
+                            ' Omaggio reads the accompanying-invoice columns: code, description
+                            ' and quantity are read again from this layout's own.
+                            Dett.strCodArt = Trim(Mid(strRigaLeggi, 1, 24))
+                            Dett.strDescrArt = TogliCaratteriStrani(Trim(Mid(strRigaLeggi, 25, 38)))
+                            Dett.sngQta = Trim(Mid(strRigaLeggi, 65, 12))
                         End If
 
                         ' As in the accompanying invoice, the first ReDim Preserve shrinks any
-                        ' earlier array to one element, and fields of the reused Dett not set on
-                        ' this pass keep their previous value.
+                        ' earlier array to one element, and Dett starts empty on each line.
                         ReDim Preserve strDatiDett(intQta)
                         strDatiDett(intQta) = Dett
                         intQta += 1
@@ -880,7 +887,7 @@ errHand:
 
         FatturaDifferitaTxt = True
 Exit_Function:
-        swRileggi.Close()
+        If Not swRileggi Is Nothing Then swRileggi.Close()
         swRileggi = Nothing
         Exit Function
 errHand:
@@ -906,7 +913,7 @@ errHand:
     ''' <param name="sngVal">Numerico in formato Single. può gestire al max due interi per la natura stessa del tipo</param>
     ''' <returns>Ritorna un intero senza decimali se il valore sngVal ha decimali. il risultato è in single. si capisce che sarebbe inutile perchè ordinandolo non dovrebbe aggiungere 0 alla destra del punto, ma se il valore di ritorno ha decimali, allora si deve riconvertire non usando la formattazione standard che metterebbe sempre il format con due decimali, ma usando appunto la formattazione a stringa.</returns>
     Friend Function ScorporoIva(sngVal As Single) As Single
-        Return CLng(sngVal) \ 1
+        Return Fix(sngVal)
     End Function
 
 #Region "Controlli"
@@ -1026,7 +1033,8 @@ errHand:
     ''' <summary>
     ''' Returns True for a free-goods line, one whose price column (79 to 90) is blank. It then
     ''' fills Dett with zero price and amount, VAT code "90" and the legal reference, and sets
-    ''' blnOmaggio. The columns are the same whichever invoice type calls it.
+    ''' blnOmaggio. The columns are the accompanying invoice's; the deferred invoice reads code,
+    ''' description and quantity again in its own.
     ''' </summary>
     Friend Function Omaggio(ByRef Dett As Dettaglio, ByVal strinGa As String) As Boolean
         Dim blRet As Boolean = False
@@ -1075,7 +1083,7 @@ errHand:
         If el = -1 Then Exit Sub
 
         ' Only changes between consecutive lines are collected, so a code can be listed more than
-        ' once. List.Remove drops one occurrence per VAT entry.
+        ' once. RemoveAll drops every occurrence of each VAT entry's code.
         For Each voce As Dettaglio In strDatiDett
             If strIva <> voce.strAliqIva Then
                 strIva = voce.strAliqIva
@@ -1083,7 +1091,7 @@ errHand:
             End If
         Next
         For Each aliq As Aliquote In varDatiIVA
-            Alist.Remove(aliq.strAliq)
+            Alist.RemoveAll(Function(a) a = aliq.strAliq)
         Next
         ' Example: lines "22","22","10","4" and VAT entries "22","X". This gives el 1 and a list
         ' of 22,10,4. After removing 22 and X the list is 10,4, so entry 1 gets "10".

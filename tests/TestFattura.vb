@@ -82,6 +82,13 @@ Public Class TestFattura
         Dim pdf As cImportaFT = db.Importa()
         pdf.TipoFileAs = "PDF"
         Rifiuta(pdf, fd, "Errore nella elaborazione del file")
+        ' Una stampa che c'è ma non si apre: il messaggio d'errore si chiude e la stampa è rifiutata.
+        Dim chiudi As EventHandler = Sub(s, e) If Application.OpenForms.Count > 0 Then Application.OpenForms(0).Close()
+        AddHandler Application.Idle, chiudi
+        Using New FileStream(fd, FileMode.Open, FileAccess.Read, FileShare.None)
+            Rifiuta(db.Importa(), fd, "Errore nella elaborazione del file")
+        End Using
+        RemoveHandler Application.Idle, chiudi
         ' Quel che la stampa rifiutata aveva letto non passa alla fattura seguente.
         Assert.Empty(Valori(Crea(Path.Combine(DbProva.Dati, "FV_7.txt")), "DatiOrdineAcquisto"))
     End Sub
@@ -112,11 +119,32 @@ Public Class TestFattura
     End Sub
 
     <Fact>
+    Public Sub LeRighePrimaDelPrimoDdtNonVannoANessunDdt()
+        Dim xml As String = Crea(db.Stampa("FD_42.txt", "FD_senzaddt.txt", New Dictionary(Of Integer, String) From {
+            {20, ""}, {25, Riga(1, "*D.d.t.nr103", 22, "16.01.2026")}, {26, Art004}}))
+        Assert.Equal({"102", "103"}, Valori(xml, "NumeroDDT"))
+        Assert.Equal({"3", "4"}, Valori(xml, "RiferimentoNumeroLinea"))
+    End Sub
+
+    ReadOnly Art004 As String = Riga(1, "ART004", 25, "MORSETTI", 63, "PZ", 72, "10,000", 90, "0,20", 119, "2,00", 126, "04")
+
+    <Fact>
+    Public Sub LaRigaIvaIlleggibilePrendeIlCodiceMancanteAncheSeUnAltroTorna()
+        ' Righe 22, 10, 22, 04; la terza voce Iva non ha codice.
+        Dim xml As String = Crea(db.Stampa("FD_42.txt", "FD_iva.txt", New Dictionary(Of Integer, String) From {
+            {25, Art004}, {54, Riga(46, "2,00", 69, "0,08", 88, "9,85", 109, "57,35")}}))
+        Assert.Equal({"22.00", "10.00", "4.00"}, Valori(xml, "AliquotaIVA").Skip(5))
+    End Sub
+
+    <Fact>
     Public Sub LaMerceInOmaggioEsenteN1ConLaSuaVoceDiRiepilogo()
+        ' Subito dopo la riga con lo sconto, nelle colonne della fattura differita; lo sconto non passa.
         Dim xml As String = Crea(db.Stampa("FD_42.txt", "FD_omaggio.txt", New Dictionary(Of Integer, String) From {
-            {25, Riga(1, "ART004", 27, "CACCIAVITE OMAGGIO", 63, "PZ", 72, "1,000")}}))
-        Assert.Equal("CACCIAVITE OMAGGIO", Valori(xml, "Descrizione")(3))
-        Assert.Equal("0.00000", Valori(xml, "PrezzoTotale")(3))
+            {22, Riga(1, "ART004", 25, "CACCIAVITE OMAGGIO", 63, "PZ", 72, "1,000")}}))
+        Assert.Equal("CACCIAVITE OMAGGIO", Valori(xml, "Descrizione")(1))
+        Assert.Equal("ART004", Valori(xml, "CodiceValore")(1))
+        Assert.Equal("0.00000", Valori(xml, "PrezzoTotale")(1))
+        Assert.Equal({"10.00"}, Valori(xml, "Percentuale"))
         Assert.Equal({"N1", "N1"}, Valori(xml, "Natura"))
         Assert.Equal({"Art. 15 DPR 633/72"}, Valori(xml, "RiferimentoNormativo"))
     End Sub
@@ -141,17 +169,30 @@ Public Class TestFattura
     End Sub
 
     <Fact>
+    Public Sub UnaScadenzaCheNonEUnaDataNonFermaIlPagamentoInUnaRata()
+        Dim xml As String = Crea(db.Stampa("FD_42.txt", "FD_scadenza.txt", New Dictionary(Of Integer, String) From {
+            {56, Riga(85, "28022026", 98, "57,35")}}))
+        Assert.Equal({"TP02"}, Valori(xml, "CondizioniPagamento"))
+        Assert.Empty(Valori(xml, "DataScadenzaPagamento"))
+    End Sub
+
+    <Fact>
     Public Sub LeNoteDannoConvenzioneRicezioneFatturaCollegataCommessaEAcconto()
-        Dim xml As String = Crea(db.Stampa("FV_7.txt", "FV_note.txt", New Dictionary(Of Integer, String) From {
+        Dim stampa As String = db.Stampa("FV_7.txt", "FV_note.txt", New Dictionary(Of Integer, String) From {
             {13, Riga(1, "MAGAZZINO BIANCHI", 54, "CONV. 77 DEL 05/01/2026")},
             {14, Riga(1, "VIA PO 5", 54, "RICEZ. R1 DEL 06/01/2026", 96, "7", 115, "20/01/2026")},
             {15, Riga(2, "10122", 8, "TORINO", 34, "TO", 54, "FATT. 3 DEL 07/01/2026")},
             {16, Riga(54, "COMM. JOB5")},
-            {18, Riga(15, "5,00", 54, "FATTACC.", 96, "FATTURA ACCOMPAGNATORIA")}}))
+            {18, Riga(15, "5,00", 54, "FATTACC.", 96, "FATTURA ACCOMPAGNATORIA")}})
+        Dim xml As String = Crea(stampa)
         Assert.Equal({"TD02"}, Valori(xml, "TipoDocumento"))
         Assert.Equal({"77", "R1", "3"}, Valori(xml, "IdDocumento"))
         Assert.Equal({"2026-01-20", "2026-01-05", "2026-01-06", "2026-01-07"}, Valori(xml, "Data"))
         Assert.Equal({"JOB5", "JOB5", "JOB5"}, Valori(xml, "CodiceCommessaConvenzione"))
         Assert.Empty(Valori(xml, "DatiTrasporto"))
+        ' L'acconto letto dalle note resta anche se il chiamante dà un tipo documento.
+        Dim datiExt() As String = {"2026", "", "", "", "", "", "", "", "", "", "", "", "TD06"}
+        Assert.Equal({"TD02"}, Valori(Crea(stampa, datiExt), "TipoDocumento"))
+        Assert.Equal("", datiExt(12))
     End Sub
 End Class

@@ -1,6 +1,6 @@
 Public Class TestLog
     <Fact>
-    Public Sub ControllaXMLScriveNelLogOgniErroreDelloSchemaConLineaEColonna()
+    Public Sub ControllaXMLScriveNelLogOgniErroreDelloSchemaConLineaEColonnaELanciaSeIlFileNonEBenFormato()
         Dim xml As String = Path.Combine(New DbProva().Cartella, "errato.xml")
         File.WriteAllText(xml, "<?xml version=""1.0""?>" & vbLf &
             "<p:FatturaElettronica versione=""FPR12"" xmlns:p=""http://ivaservizi.agenziaentrate.gov.it/docs/xsd/fatture/v1.2"">" & vbLf &
@@ -8,6 +8,10 @@ Public Class TestLog
             "</p:FatturaElettronica>")
         Dim log As String = NuovoLog(Sub() Call New cControlloXML().ControllaXML(xml, False))
         Assert.Matches("ERROR: .*Sbagliato.* linea: 4 colonna: \d+", log)
+        ' Un file non ben formato è scritto nel log e il chiamante interno riceve l'eccezione.
+        File.WriteAllText(xml, "<?xml version=""1.0""?>" & vbLf & "<a><b></a>")
+        log = NuovoLog(Sub() Assert.Throws(Of System.Xml.XmlException)(Sub() Call New cControlloXML().ControllaXML(xml, False)))
+        Assert.Contains("The 'b' start tag on line 2", log)
     End Sub
 
     <Fact>
@@ -18,8 +22,7 @@ Public Class TestLog
 
     <Fact>
     Public Sub CancellaEliminaIFileDiOltreSetteGiorniETieneINuovi()
-        ' Nel test host non c'è un assembly d'avvio: ProductName è quello di cPrendiFT, che lo chiede.
-        Dim cartella As String = Path.GetPathRoot(Application.StartupPath) & "cPrendiFT/fileLog"
+        Dim cartella As String = Path.Combine(Application.StartupPath, "fileLog")
         Directory.CreateDirectory(cartella)
         Dim vecchio As String = Path.Combine(cartella, "vecchio.log"), nuovo As String = Path.Combine(cartella, "nuovo.log")
         File.WriteAllText(vecchio, "")
