@@ -31,8 +31,6 @@ Public Class cLog
         Dim diSourceDir As DirectoryInfo
         Dim now1 As Date = Today
         Dim data1 As Date = DateAdd(DateInterval.Day, -7, now1)
-        Dim Drive As String
-        Drive = System.IO.Path.GetPathRoot(System.Windows.Forms.Application.StartupPath)
         ' The logs are written beside the executable, so they are deleted from there.
         Dim StartupPath As String = Application.StartupPath
         Dim sPath = StartupPath
