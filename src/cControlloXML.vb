@@ -1,7 +1,6 @@
 Imports System.Xml
 Imports System.Xml.Schema
 Imports System.IO
-Imports cFtaElettronica.cLog
 Public Class cControlloXML
     Public Sub ControllaXML(ByVal FileXml As String, Optional ByVal blnRichiamoExt As Boolean = False)
         'Verifica validità xml rispetto allo schema xsd.

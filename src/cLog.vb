@@ -6,8 +6,7 @@ Public Class cLog
     Public Sub ScriviLog(ByVal MsgLog As String) 'continuo a scrivere come appendì
         Dim sFile As String = String.Empty
         Dim Writer As StreamWriter
-        Dim StartupPath As String = Application.StartupPath
-        Dim sPath = StartupPath
+        Dim sPath As String = Application.StartupPath
         If Not Directory.Exists(sPath & "\" & "fileLog") Then
             Directory.CreateDirectory(sPath & "\" & "fileLog")
         End If
@@ -29,11 +28,9 @@ Public Class cLog
 
     Public Sub Cancella()
         Dim diSourceDir As DirectoryInfo
-        Dim now1 As Date = Today
-        Dim data1 As Date = DateAdd(DateInterval.Day, -7, now1)
+        Dim dataLimite As Date = DateAdd(DateInterval.Day, -7, Today)
         ' The logs are written beside the executable, so they are deleted from there.
-        Dim StartupPath As String = Application.StartupPath
-        Dim sPath = StartupPath
+        Dim sPath As String = Application.StartupPath
         If Not Directory.Exists(sPath & "\" & "fileLog") Then
             Exit Sub
         Else
@@ -41,7 +38,7 @@ Public Class cLog
             For Each fi As FileInfo In diSourceDir.GetFiles()
                 ' The cutoff is midnight seven days before today; every file in the folder created
                 ' earlier is deleted, whatever its extension.
-                If fi.CreationTime < data1 Then
+                If fi.CreationTime < dataLimite Then
                     fi.Delete()
                 End If
             Next fi
