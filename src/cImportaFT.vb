@@ -19,24 +19,24 @@ Public Class cImportaFT
     Public Property ErrLog As String
     Public Sub ApriFormDatiGenerali()
 
-        Dim test As New cCompilaTestata
-        test.ConnessioneDB = ConnessioneDB
-        test.ApriFormDati()
+        Dim compTestata As New cCompilaTestata
+        compTestata.ConnessioneDB = ConnessioneDB
+        compTestata.ApriFormDati()
     End Sub
     Public Sub ApriFormCliente()
-        Dim test As New cCompilaTestata
-        test.ConnessioneDB = ConnessioneDB
-        test.ApriFormCliente()
+        Dim compTestata As New cCompilaTestata
+        compTestata.ConnessioneDB = ConnessioneDB
+        compTestata.ApriFormCliente()
     End Sub
     Public Sub ApriFormDatiIva()
-        Dim test As New cCompilaTestata
-        test.ConnessioneDB = ConnessioneDB
-        test.ApriFormIva()
+        Dim compTestata As New cCompilaTestata
+        compTestata.ConnessioneDB = ConnessioneDB
+        compTestata.ApriFormIva()
     End Sub
     Public Sub ApriFormCodPag()
-        Dim test As New cCompilaTestata
-        test.ConnessioneDB = ConnessioneDB
-        test.ApriCodiciPagamento()
+        Dim compTestata As New cCompilaTestata
+        compTestata.ConnessioneDB = ConnessioneDB
+        compTestata.ApriCodiciPagamento()
     End Sub
     ''' <summary>
     ''' Returns the path of the written XML, or an empty string on any failure. Reasons are appended
@@ -260,10 +260,10 @@ Public Class cImportaFT
                 .Numero = Testa.strNumDoc
                 ' The stamp block is written only when a stamp amount exists.
                 If Fine.sngBolli > 0 Then
-                    Dim bolla1 As New cFtaElettronica.DatiBollo()
-                    bolla1.BolloVirtuale = "SI"
-                    bolla1.ImportoBollo = NumeroVirgola(Fine.sngBolli, 2)
-                    datiGenFt.DatiBollo = bolla1
+                    Dim datiBollo As New cFtaElettronica.DatiBollo()
+                    datiBollo.BolloVirtuale = "SI"
+                    datiBollo.ImportoBollo = NumeroVirgola(Fine.sngBolli, 2)
+                    datiGenFt.DatiBollo = datiBollo
                 End If
                 .ScontoMaggiorazione = ScontoMagg()
                 .ImportoTotaleDocumento = NumeroVirgola(Fine.sngTotFatt.ToString(), 2)
@@ -326,7 +326,7 @@ Public Class cImportaFT
                     Dim DatDdt As New List(Of cFtaElettronica.DatiDDT)()
                     ' Rows before the first DDT fill a list that the first DDT replaces, so
                     ' they belong to no DDT.
-                    Dim DatcrcDdt As New List(Of String)()
+                    Dim RigheDdt As New List(Of String)()
                     Dim dettDatiDDT As cFtaElettronica.DatiDDT = Nothing
                     For intContaRighe As Integer = 0 To strDatiDett.Length - 1
                         If Not String.IsNullOrEmpty(strDatiDett(intContaRighe).strDdtNr) Then
@@ -334,13 +334,13 @@ Public Class cImportaFT
                             ' one. Rows without a number join the last group opened. Example: rows
                             ' 1 (DDT A), 2 (none), 3 (DDT B) give A -> "1","2" and B -> "3".
                             If Not dettDatiDDT Is Nothing Then
-                                dettDatiDDT.RiferimentoNumeroLinea = DatcrcDdt
+                                dettDatiDDT.RiferimentoNumeroLinea = RigheDdt
                                 DatDdt.Add(dettDatiDDT)
 
                             End If
                             'Nuovo ddt su nuova riga 
                             dettDatiDDT = New cFtaElettronica.DatiDDT()
-                            DatcrcDdt = New List(Of String)()
+                            RigheDdt = New List(Of String)()
                             With dettDatiDDT
                                 .DataDDT = CDate(strDatiDett(intContaRighe).strDdtData).ToString("yyyy-MM-dd")
                                 .NumeroDDT = strDatiDett(intContaRighe).strDdtNr
@@ -348,12 +348,12 @@ Public Class cImportaFT
 
                         End If
                         'Carica il riferimento al DDT
-                        DatcrcDdt.Add((intContaRighe + 1).ToString())
+                        RigheDdt.Add((intContaRighe + 1).ToString())
 
 
                     Next
                     ' Closes the last open group, which the loop never adds itself.
-                    dettDatiDDT.RiferimentoNumeroLinea = DatcrcDdt
+                    dettDatiDDT.RiferimentoNumeroLinea = RigheDdt
 
 
                     DatDdt.Add(dettDatiDDT)
@@ -408,7 +408,7 @@ Public Class cImportaFT
                     ' Unit and total prices keep 5 decimals, quantities 3, and percentages and
                     ' amounts 2.
                     .PrezzoUnitario = NumeroVirgola(strDatiDett(i).sngPrezzo.ToString(), 5)
-                    Dim myTipoDon As New List(Of cFtaElettronica.ScontoMaggiorazione)()
+                    Dim listSconto As New List(Of cFtaElettronica.ScontoMaggiorazione)()
                     'eventuale sconto o maggiorazione
 
                     Dim tipSconto As cFtaElettronica.ScontoMaggiorazione
@@ -417,22 +417,22 @@ Public Class cImportaFT
                         tipSconto = New cFtaElettronica.ScontoMaggiorazione()
                         tipSconto.Tipo = "SC"
                         tipSconto.Percentuale = NumeroVirgola(strDatiDett(i).sngSconto.ToString(), 2)
-                        myTipoDon.Add(tipSconto)
+                        listSconto.Add(tipSconto)
                         If strDatiDett(i).sngSconto2 > 0 Then
                             Dim tipSconto2 As New cFtaElettronica.ScontoMaggiorazione()
                             tipSconto2.Tipo = "SC"
                             tipSconto2.Percentuale = NumeroVirgola(strDatiDett(i).sngSconto2.ToString(), 2)
-                            myTipoDon.Add(tipSconto2)
+                            listSconto.Add(tipSconto2)
                         End If
 
                         If strDatiDett(i).sngSconto3 > 0 Then
                             Dim tipSconto3 As New cFtaElettronica.ScontoMaggiorazione()
                             tipSconto3.Tipo = "SC"
                             tipSconto3.Percentuale = NumeroVirgola(strDatiDett(i).sngSconto3.ToString(), 2)
-                            myTipoDon.Add(tipSconto3)
+                            listSconto.Add(tipSconto3)
 
                         End If
-                        .ScontoMaggiorazione = myTipoDon
+                        .ScontoMaggiorazione = listSconto
 
                     End If
 
@@ -498,7 +498,7 @@ Public Class cImportaFT
                     .Descrizione = "Spese Incasso"
                     .Quantita = "1.00"
                     .PrezzoUnitario = NumeroVirgola(Fine.sngSpeseIncasso.ToString(), 2)
-                    .PrezzoTotale = NumeroVirgola(Fine.sngSpeseIncasso.ToString().ToString(), 2)
+                    .PrezzoTotale = NumeroVirgola(Fine.sngSpeseIncasso.ToString(), 2)
                     .AliquotaIVA = "22.00"
                 End With
                 datiBody.Add(dettBodySpese)
@@ -916,7 +916,6 @@ Public Class cImportaFT
     Private Function RicavaDatiCliente(strSqL As String) As ArrayList
 
         Dim accesso As New cOdbcDB
-        Dim blnOk As Boolean = True
         Debug.Print(strSqL)
         With accesso
             .Connessione_DB = ConnessioneDB
@@ -948,7 +947,6 @@ Public Class cImportaFT
         Return blnRet
     End Function
     Private Sub DatiBancari()
-        Dim blnRet As Boolean = False
         Dim sqlStr As String = "select banca,IBAN from Generali where CodiceDitta='" & Replace(CodiceAzienda, "'", "''") & "';"
         aLstDatiCliente = RicavaDatiCliente(sqlStr)
         If aLstDatiCliente.Count > 0 Then
