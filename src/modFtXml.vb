@@ -112,19 +112,14 @@ Module modFtXml
         ' field. A message box is shown, False is returned and the reader is closed at
         ' Exit_Function.
         On Error GoTo errHand
-        Dim blProd As Boolean = False
-        Dim blErr As Boolean = False
-        Dim blVarioExtIns As Boolean = False
+        Dim blTestataLetta As Boolean = False
         Dim Dett As New Dettaglio
         Dim swRileggi As StreamReader
-        Dim i, intConta, intRiga, intSh, intQta, intImp, intProg, intLen As Integer
+        Dim intConta, intRiga, intSh, intQta, intImp, intProg, intLen As Integer
         Dim Aliq As New Aliquote
         Dim strDDT As String = ""
         Dim strDataDDT As String = ""
-        Dim bOmaggio As Boolean
-        Dim nrBollato As Integer = 0
 
-        i = 0
         intSh = 1
         Dim strRigaLeggi As String
         Dim str, strSub As String
@@ -134,7 +129,6 @@ Module modFtXml
         intProg = 0
         intImp = 0
         intConta = 0
-        bOmaggio = False
 
         Testa.strTipoDoc = String.Empty
 
@@ -143,8 +137,7 @@ Module modFtXml
         If File.Exists(strFilePartenza) Then
             swRileggi = New StreamReader(strFilePartenza, New System.Text.UTF8Encoding())
         Else
-            blErr = True
-            FatturaAccTxt = Not (blErr)
+            FatturaAccTxt = False
             Exit Function
         End If
 
@@ -177,22 +170,22 @@ Module modFtXml
                 Case 4   '5 riga
                     ' The customer code is the last six characters of the row, whatever the line
                     ' length.
-                    If blVarioExtIns = False Then Testa.strCodCli = Right(strRigaLeggi, 6)
+                    If blTestataLetta = False Then Testa.strCodCli = Right(strRigaLeggi, 6)
                 Case 5  '6 riga
-                    If blVarioExtIns = False Then Testa.strRagSoc = TogliCaratteriStrani(Mid(strRigaLeggi, 72))
+                    If blTestataLetta = False Then Testa.strRagSoc = TogliCaratteriStrani(Mid(strRigaLeggi, 72))
                 Case 6  '7 riga
                     ' The second name row is appended with no separator.
-                    If blVarioExtIns = False Then If Mid(strRigaLeggi, 72).Length > 0 Then Testa.strRagSoc &= TogliCaratteriStrani(Mid(strRigaLeggi, 72))
+                    If blTestataLetta = False Then If Mid(strRigaLeggi, 72).Length > 0 Then Testa.strRagSoc &= TogliCaratteriStrani(Mid(strRigaLeggi, 72))
                 Case 7   '8 riga
-                    If blVarioExtIns = False Then Testa.strIndirizzo = TogliCaratteriStrani(Mid(strRigaLeggi, 72))
+                    If blTestataLetta = False Then Testa.strIndirizzo = TogliCaratteriStrani(Mid(strRigaLeggi, 72))
                 Case 8   '9 riga
-                    If blVarioExtIns = False Then
+                    If blTestataLetta = False Then
                         Testa.strCap = Mid(strRigaLeggi, 72, 5)
                         Testa.strCitta = TogliCaratteriStrani(Trim(Mid(strRigaLeggi, 78, 25)))
                         Testa.strProv = Mid(strRigaLeggi, 104, 2)
                     End If
                 Case 10   '11 riga
-                    If blVarioExtIns = False Then
+                    If blTestataLetta = False Then
                         Testa.strPIVA = Mid(strRigaLeggi, 80, 11) '11
                         ' An all-zero VAT number is treated as absent.
                         If Testa.strPIVA = "00000000000" Then Testa.strPIVA = Nothing
@@ -201,13 +194,13 @@ Module modFtXml
                         Testa.strStato = "IT"
                     End If
                 Case 13  '14 riga
-                    If blVarioExtIns = False Then
+                    If blTestataLetta = False Then
                         Testa.strRagSocDest = Trim(Mid(strRigaLeggi, 1, 32))
                         Testa.Note1 = Trim(Mid(strRigaLeggi, 54, 40))
                         RilevaCigCup(Testa.Note1, strDatiExt)
                     End If
                 Case 14
-                    If blVarioExtIns = False Then
+                    If blTestataLetta = False Then
                         ' Substring needs at least 53 characters on this row. A shorter row raises
                         ' and ends the parse through errHand.
                         Testa.strIndirizzoDest = strRigaLeggi.Substring(0, 53).Trim
@@ -217,7 +210,7 @@ Module modFtXml
                         Testa.strDataDoc = Trim(Mid(strRigaLeggi, 115))
                     End If
                 Case 15
-                    If blVarioExtIns = False Then
+                    If blTestataLetta = False Then
                         Testa.strCapDest = Trim(Mid(strRigaLeggi, 2, 5))
                         Testa.strCittaDest = Trim(Mid(strRigaLeggi, 8, 25))
                         Testa.strProvDest = Trim(Mid(strRigaLeggi, 34, 2))
@@ -225,17 +218,17 @@ Module modFtXml
                         RilevaCigCup(Testa.Note3, strDatiExt)
                     End If
                 Case 16
-                    If blVarioExtIns = False Then
+                    If blTestataLetta = False Then
                         Testa.Note4 = Trim(Mid(strRigaLeggi, 54, 40))
                         RilevaCigCup(Testa.Note4, strDatiExt)
                     End If
                 Case 17
-                    If blVarioExtIns = False Then
+                    If blTestataLetta = False Then
                         Testa.strCodPag = Trim(Mid(strRigaLeggi, 3, 3))
                         Testa.strDescrPag = Trim(Mid(strRigaLeggi, 7, 20))
                     End If
                 Case 18
-                    If blVarioExtIns = False Then
+                    If blTestataLetta = False Then
                         Testa.strScontoFT1 = Trim(Mid(strRigaLeggi, 15, 7))
                         Testa.strScontoFT2 = Trim(Mid(strRigaLeggi, 23, 7))
                         Testa.strCodAgente = Trim(Mid(strRigaLeggi, 48, 2))
@@ -251,7 +244,7 @@ Module modFtXml
                 Case 20 To 48
                     ' This stays True once a body row is reached. Header rows on later pages are
                     ' then not read again, so the header comes from the first page only.
-                    blVarioExtIns = True
+                    blTestataLetta = True
                     If strRigaLeggi.Length = 0 Then Exit Select
 
                     str = Mid(strRigaLeggi, 1, 9)
@@ -534,9 +527,7 @@ errHand:
     ''' <param name="strFilePartenza">nome e percorso file da virtualizzare</param>
     Private Function FatturaDifferitaTxt(strFilePartenza As String, ParamArray strDatiExt() As String) As Boolean
         On Error GoTo errHand
-        Dim blProd As Boolean = False
-        Dim blErr As Boolean = False
-        Dim blVarioExtIns As Boolean = False
+        Dim blTestataLetta As Boolean = False
         Dim Dett As New Dettaglio
         Dim swRileggi As StreamReader
         Dim i, intConta, intSh, intQta, intImp, intLen As Integer
@@ -545,10 +536,8 @@ errHand:
         Dim strDataDDT As String = ""
         ' intProg is 1 here, but it only sets intSh. The columns below are absolute.
         Dim intProg As Integer = 1
-        Dim nrBollato As Integer = 0
         Dim strRigaLeggi, str, sottostr As String
 
-        i = 0
         intSh = intProg
         intQta = 0
         intImp = 0
@@ -557,8 +546,7 @@ errHand:
         If File.Exists(strFilePartenza) Then
             swRileggi = New StreamReader(strFilePartenza, New System.Text.UTF8Encoding())
         Else
-            blErr = True
-            FatturaDifferitaTxt = Not (blErr)
+            FatturaDifferitaTxt = False
             Exit Function
         End If
 
@@ -586,50 +574,50 @@ errHand:
             Select Case intConta
 
                 Case 4   '5 riga
-                    If blVarioExtIns = False Then Testa.strCodCli = Right(strRigaLeggi, 6)
+                    If blTestataLetta = False Then Testa.strCodCli = Right(strRigaLeggi, 6)
                 Case 5  '6 riga
-                    If blVarioExtIns = False Then Testa.strRagSoc = TogliCaratteriStrani(Mid(strRigaLeggi, 72))
+                    If blTestataLetta = False Then Testa.strRagSoc = TogliCaratteriStrani(Mid(strRigaLeggi, 72))
                 Case 6  '7 riga
-                    If blVarioExtIns = False Then If Mid(strRigaLeggi, 72).Length > 0 Then Testa.strRagSoc &= TogliCaratteriStrani(Mid(strRigaLeggi, 72))
+                    If blTestataLetta = False Then If Mid(strRigaLeggi, 72).Length > 0 Then Testa.strRagSoc &= TogliCaratteriStrani(Mid(strRigaLeggi, 72))
                 Case 7   '8 riga
-                    If blVarioExtIns = False Then Testa.strIndirizzo = TogliCaratteriStrani(Mid(strRigaLeggi, 72))
+                    If blTestataLetta = False Then Testa.strIndirizzo = TogliCaratteriStrani(Mid(strRigaLeggi, 72))
                 Case 8   '9 riga
-                    If blVarioExtIns = False Then
+                    If blTestataLetta = False Then
                         Testa.strCap = Mid(strRigaLeggi, 72, 5)
                         Testa.strCitta = TogliCaratteriStrani(Trim(Mid(strRigaLeggi, 77, 25)))
                         Testa.strProv = Trim(Mid(strRigaLeggi, 114))
                     End If
                 Case 10   '11 riga
-                    If blVarioExtIns = False Then
+                    If blTestataLetta = False Then
                         Testa.strPIVA = Mid(strRigaLeggi, 82, 11)
                         If Testa.strPIVA = "00000000000" Then Testa.strPIVA = Nothing
                         Testa.strCodFisc = Trim(Mid(strRigaLeggi, 108))
                         Testa.strStato = "IT"
                     End If
                 Case 13  '14 riga
-                    If blVarioExtIns = False Then
+                    If blTestataLetta = False Then
                         Testa.Note1 = Trim(Mid(strRigaLeggi, 52, 40))
                         RilevaCigCup(Testa.Note1, strDatiExt)
                     End If
                 Case 14
-                    If blVarioExtIns = False Then
+                    If blTestataLetta = False Then
                         Testa.Note2 = Trim(Mid(strRigaLeggi, 52, 40))
                         RilevaCigCup(Testa.Note2, strDatiExt)
                     End If
                 Case 15
-                    If blVarioExtIns = False Then
+                    If blTestataLetta = False Then
                         Testa.Note3 = Trim(Mid(strRigaLeggi, 52, 40))
                         Testa.strNumDoc = Trim(Mid(strRigaLeggi, 100, 7))
                         Testa.strDataDoc = Trim(Mid(strRigaLeggi, 117, 10))
                         RilevaCigCup(Testa.Note3, strDatiExt)
                     End If
                 Case 16
-                    If blVarioExtIns = False Then
+                    If blTestataLetta = False Then
                         Testa.Note4 = Trim(Mid(strRigaLeggi, 52, 40))
                         RilevaCigCup(Testa.Note4, strDatiExt)
                     End If
                 Case 18
-                    If blVarioExtIns = False Then
+                    If blTestataLetta = False Then
                         Testa.strCodPag = Trim(Mid(strRigaLeggi, 1, 3))
                         Testa.strDescrPag = Trim(Mid(strRigaLeggi, 5, 30))
                         Testa.strCodAgente = Trim(Mid(strRigaLeggi, 36, 2))
@@ -639,7 +627,7 @@ errHand:
                     End If
                 Case 20 To 48
                     If intConta = 28 Then Debug.Print("riga 28")
-                    blVarioExtIns = True
+                    blTestataLetta = True
                     If strRigaLeggi.Length = 0 Then Exit Select
 
                     str = Trim(Mid(strRigaLeggi, 1, 9))
@@ -902,8 +890,7 @@ errHand:
     ''' <param name="intDec">numero di decimali da gestire</param>
     ''' <returns>Stringa rappresentante il numerico con i decimali</returns>
     Friend Function NumeroVirgola(strNum As String, intDec As Integer) As String
-        Dim strRet As String = String.Empty
-        strRet = CDbl(strNum).ToString("F" & intDec)
+        Dim strRet As String = CDbl(strNum).ToString("F" & intDec)
         strRet = strRet.Replace(",", ".")
         Return strRet
     End Function
@@ -922,8 +909,7 @@ errHand:
     ''' </summary>
     ''' <param name="strNota">Stringa su cui lavorare per la ricerca delle diciture cercate</param>
     Friend Sub RilevaCigCup(ByRef strNota As String, ParamArray strDatiExt() As String)
-        Dim b As Boolean
-        Dim intIniz, intOrdine, intContratto, intConvenzione, intRicezione, intFattCollegate As Integer
+        Dim intIniz As Integer
         If String.IsNullOrEmpty(strNota) Then Exit Sub
 
         ' strNota is ByRef. When a keyword is recognised, the note is emptied so the reference is
@@ -933,10 +919,8 @@ errHand:
         ' Keywords are tested in this order and the first found wins, so a note gives at most one
         ' reference. Contains matches anywhere, but the Substring offsets assume the keyword
         ' starts the note.
-        b = strNota.Contains("ORD.")
-        If b Then
-            b = strNota.Contains("DEL")
-            If b Then
+        If strNota.Contains("ORD.") Then
+            If strNota.Contains("DEL") Then
                 ' Example for "ORD. 123 DEL ...": InStr gives 10 (1-based), Substring(4, 5) is "
                 ' 123 " trimmed to "123", and Substring(13) is the text after "DEL ". The first
                 ' "DEL" anywhere in the note is the split point.
@@ -949,10 +933,8 @@ errHand:
             strNota = String.Empty
             Exit Sub
         End If
-        b = strNota.Contains("CONTR.")
-        If b Then
-            b = strNota.Contains("DEL")
-            If b Then
+        If strNota.Contains("CONTR.") Then
+            If strNota.Contains("DEL") Then
                 intIniz = InStr(strNota, "DEL")
                 Testa.strContratto = Trim(strNota.Substring(6, intIniz - 7))
                 Testa.strDataContratto = Trim(strNota.Substring(intIniz + 3))
@@ -962,10 +944,8 @@ errHand:
             strNota = String.Empty
             Exit Sub
         End If
-        b = strNota.Contains("CONV.")
-        If b Then
-            b = strNota.Contains("DEL")
-            If b Then
+        If strNota.Contains("CONV.") Then
+            If strNota.Contains("DEL") Then
                 intIniz = InStr(strNota, "DEL")
                 Testa.strConvenzione = Trim(strNota.Substring(5, intIniz - 6))
                 Testa.strDataConvenzione = Trim(strNota.Substring(intIniz + 3))
@@ -975,10 +955,8 @@ errHand:
             strNota = String.Empty
             Exit Sub
         End If
-        b = strNota.Contains("RICEZ.")
-        If b Then
-            b = strNota.Contains("DEL")
-            If b Then
+        If strNota.Contains("RICEZ.") Then
+            If strNota.Contains("DEL") Then
                 intIniz = InStr(strNota, "DEL")
                 Testa.strRicezione = Trim(strNota.Substring(6, intIniz - 7))
                 Testa.strDataRicezione = Trim(strNota.Substring(intIniz + 3))
@@ -988,10 +966,8 @@ errHand:
             strNota = String.Empty
             Exit Sub
         End If
-        b = strNota.Contains("FATT.")
-        If b Then
-            b = strNota.Contains("DEL")
-            If b Then
+        If strNota.Contains("FATT.") Then
+            If strNota.Contains("DEL") Then
                 intIniz = InStr(strNota, "DEL")
                 Testa.strFattCollegate = Trim(strNota.Substring(5, intIniz - 6))
                 Testa.strDataFattCollegate = Trim(strNota.Substring(intIniz + 3))
@@ -1001,26 +977,22 @@ errHand:
             strNota = String.Empty
             Exit Sub
         End If
-        b = strNota.Contains("CIG.")
-        If b Then
+        If strNota.Contains("CIG.") Then
             Testa.strCig = Trim(strNota.Substring(4))
             strNota = String.Empty
             Exit Sub
         End If
-        b = strNota.Contains("CUP.")
-        If b Then
+        If strNota.Contains("CUP.") Then
             Testa.strCUP = Trim(strNota.Substring(4))
             strNota = String.Empty
             Exit Sub
         End If
-        b = strNota.Contains("COMM.")
-        If b Then
+        If strNota.Contains("COMM.") Then
             Testa.strCommessa = Trim(strNota.Substring(5))
             strNota = String.Empty
             Exit Sub
         End If
-        b = strNota.Contains("FATTACC.")
-        If b Then
+        If strNota.Contains("FATTACC.") Then
             Testa.strTipoDoc = "FtAcconto"
             ' When the caller's 13-value array reaches here, element 12 is blanked so
             ' ImportaDatiExt does not replace "FtAcconto".
@@ -1036,23 +1008,23 @@ errHand:
     ''' blnOmaggio. The columns are the accompanying invoice's; the deferred invoice reads code,
     ''' description and quantity again in its own.
     ''' </summary>
-    Friend Function Omaggio(ByRef Dett As Dettaglio, ByVal strinGa As String) As Boolean
+    Friend Function Omaggio(ByRef Dett As Dettaglio, ByVal strRiga As String) As Boolean
         Dim blRet As Boolean = False
         Dim str As String
 
-        str = Trim(Mid(strinGa, 79, 12))
+        str = Trim(Mid(strRiga, 79, 12))
         If String.IsNullOrEmpty(str) Then
             'gestisco omaggio
             blnOmaggio = True
 
             'i caratteri validi per gli xml sono un sottoinsieme di quelli accettati. questo filtra in genere caratteri assurdi in particolare nel pdf trasformato in stringa
-            Dett.strCodArt = Trim(Mid(strinGa, 1, 25))
-            Dett.strDescrArt = Trim(Mid(strinGa, 27, 35))
+            Dett.strCodArt = Trim(Mid(strRiga, 1, 25))
+            Dett.strDescrArt = Trim(Mid(strRiga, 27, 35))
             Dett.strDescrArt = TogliCaratteriStrani(Dett.strDescrArt)
 
-            Dett.strUM = Trim(Mid(strinGa, 63, 2))
+            Dett.strUM = Trim(Mid(strRiga, 63, 2))
 
-            Dett.sngQta = Trim(Mid(strinGa, 68, 10))
+            Dett.sngQta = Trim(Mid(strRiga, 68, 10))
             Dett.sngPrezzo = 0
             Dett.sngImporto = 0
             Dett.strAliqIva = "90"
@@ -1112,22 +1084,22 @@ errHand:
                 If IsDate(strDati(2)) Then Testa.strDataOrdine = CDate(strDati(2)).ToString("yyyy-MM-dd")
                 ' The job is taken only together with a reference. The last matching block sets
                 ' the same value again.
-                If Not String.IsNullOrEmpty(strDati(11)) Then Testa.strCommessa = strDati(11).ToString
+                If Not String.IsNullOrEmpty(strDati(11)) Then Testa.strCommessa = strDati(11)
             End If
             If Not String.IsNullOrEmpty(strDati(3)) Then
                 Testa.strContratto = strDati(3)
                 If IsDate(strDati(4)) Then Testa.strDataContratto = CDate(strDati(4)).ToString("yyyy-MM-dd")
-                If Not String.IsNullOrEmpty(strDati(11)) Then Testa.strCommessa = strDati(11).ToString
+                If Not String.IsNullOrEmpty(strDati(11)) Then Testa.strCommessa = strDati(11)
             End If
             If Not String.IsNullOrEmpty(strDati(5)) Then
                 Testa.strConvenzione = strDati(5)
                 If IsDate(strDati(6)) Then Testa.strDataConvenzione = CDate(strDati(6)).ToString("yyyy-MM-dd")
-                If Not String.IsNullOrEmpty(strDati(11)) Then Testa.strCommessa = strDati(11).ToString
+                If Not String.IsNullOrEmpty(strDati(11)) Then Testa.strCommessa = strDati(11)
             End If
             If Not String.IsNullOrEmpty(strDati(7)) Then
                 Testa.strFattCollegate = strDati(7)
                 If IsDate(strDati(8)) Then Testa.strDataFattCollegate = CDate(strDati(8)).ToString("yyyy-MM-dd")
-                If Not String.IsNullOrEmpty(strDati(11)) Then Testa.strCommessa = strDati(11).ToString
+                If Not String.IsNullOrEmpty(strDati(11)) Then Testa.strCommessa = strDati(11)
             End If
             If Not String.IsNullOrEmpty(strDati(9)) Then Testa.strCig = strDati(9)
             If Not String.IsNullOrEmpty(strDati(10)) Then Testa.strCUP = strDati(10)
@@ -1147,8 +1119,7 @@ errHand:
     ''' and slashes become spaces.
     ''' </summary>
     Private Function TogliCaratteriStrani(stringa As String) As String
-        Dim soloPrintable As String = Regex.Replace(stringa, "[^\w\.@-]", " ", RegexOptions.None)
-        Return soloPrintable
+        Return Regex.Replace(stringa, "[^\w\.@-]", " ", RegexOptions.None)
     End Function
 
 #End Region
